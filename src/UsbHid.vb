@@ -39,7 +39,7 @@ Public Class UsbHid
 
     Public Shared hidGuid As System.Guid
 
-    Dim MyDebugging As New Debugging
+    Dim MyDebugging As New TextProcessing
 
     Public Sub New()
         MyHID = New Hid
