@@ -86,12 +86,11 @@ Friend Class DeviceManagement
         Marshal.PtrToStructure(m.LParam, Header)
         If Header.dbcc_devicetype <> USBMessageFilter.DBT_DEVTYP_DEVICEINTERFACE Then Return False
 
-        Dim DeviceInterface As New USBMessageFilter.DEV_BROADCAST_DEVICEINTERFACE1
-        Marshal.PtrToStructure(m.LParam, DeviceInterface)
-        REM The name follows the 28 bytes of fixed fields and fills the rest of dbcc_size.
-        Dim NameLength As Integer = Math.Min((Header.dbcc_size - 28) \ 2, DeviceInterface.dbcc_name.Length)
-        Dim DeviceName As String = New String(DeviceInterface.dbcc_name, 0, NameLength).TrimEnd(ControlChars.NullChar)
-        Return String.Compare(DeviceName, mydevicePathName, True) = 0
+        REM The UTF-16 name fills the rest of dbcc_size after the fixed fields. It is read in place,
+        REM since not every runtime marshals the structure's Char array as Unicode.
+        Dim NameOffset As Integer = Marshal.OffsetOf(GetType(USBMessageFilter.DEV_BROADCAST_DEVICEINTERFACE1), "dbcc_name").ToInt32
+        Dim DeviceName As String = Marshal.PtrToStringUni(New IntPtr(m.LParam.ToInt64 + NameOffset), (Header.dbcc_size - NameOffset) \ 2)
+        Return String.Compare(DeviceName.TrimEnd(ControlChars.NullChar), mydevicePathName, True) = 0
     End Function
 
 End Class
