@@ -16,8 +16,8 @@ Public Class USBMessageFilter
     Public Const DEVICE_NOTIFY_SERVICE_HANDLE As Integer = &H1
     Public Const DBT_DEVTYP_DEVICEINTERFACE As Integer = 5
     ''' <summary>
-    ''' Register copies this GUID into the filter, so it must be set before the constructor runs.
-    ''' Setting it afterwards does not change an existing registration.
+    ''' Register sets this to the HID interface class GUID and copies it into the filter, so
+    ''' notifications arrive for every HID, the adapters among them.
     ''' </summary>
     Public Shared GUID_DEVINTERFACE_USB_DEVICE As System.Guid
     <StructLayout(LayoutKind.Sequential)> _
@@ -91,6 +91,7 @@ Public Class USBMessageFilter
         devBroadcastDeviceInterface.dbcc_size = size
         devBroadcastDeviceInterface.dbcc_devicetype = DBT_DEVTYP_DEVICEINTERFACE
         devBroadcastDeviceInterface.dbcc_reserved = 0
+        HidApiDeclarations.HidD_GetHidGuid(GUID_DEVINTERFACE_USB_DEVICE)
         devBroadcastDeviceInterface.dbcc_classguid = GUID_DEVINTERFACE_USB_DEVICE
 
 
@@ -143,10 +144,10 @@ Public Class USBMessageFilter
                         For Each t As PMBusTransport In PMBusTransport.Transports
                             If (UsbHid.MyDeviceManagement.DeviceNameMatch(m, t.usbPathname)) Then
                                 PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "SAA #" & t.Number.ToString & " detached; " & t.usbPathname)
-                                ' OnDetached runs before the detached flag is set, so during these
-                                ' handlers ExchangeInputAndOutputReports does not yet refuse.
-                                t.OnDetached()
+                                ' The detached flag is set before OnDetached, so during these
+                                ' handlers isAttached is False and requests answer AdapterDetached.
                                 t.mUsbHid.MyDeviceHasBeenDetached = True
+                                t.OnDetached()
                             End If
                         Next
                 End Select
