@@ -176,7 +176,7 @@ static void answer(Device *d, const uint8_t *q, uint8_t *r)
         r[2] = t->len[q[2]];
         memcpy(r + 3, t->data[q[2]], t->len[q[2]]);
         return;
-    case 0x0B: {                                /* groupCommand: {address, count, command, data} until address 0 */
+    case 0x0B: {                                /* groupCommand: {address, data count, command, data} until address 0 */
         int i = 1;
         while (i + 2 < 64 && q[i] != 0) {
             if (q[i] != TARGET * 2 || i + 3 + q[i + 1] > 64) { r[1] = nack; return; }

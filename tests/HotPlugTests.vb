@@ -1,17 +1,8 @@
-Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Xunit
 
 <Collection("Adapters")> _
 Public Class HotPlugTests
-
-    REM The stand-in's controls: unplug or replug adapter N, and read the settings it holds.
-    <DllImport("winstub")> Private Shared Function stub_plug(ByVal adapter As Integer, ByVal present As Integer) As Integer
-    End Function
-    <DllImport("winstub")> Private Shared Function stub_bus_speed(ByVal adapter As Integer) As Integer
-    End Function
-    <DllImport("winstub")> Private Shared Function stub_pec(ByVal adapter As Integer) As Integer
-    End Function
 
     <Fact> Public Sub Unplug_detaches_the_adapter_and_replug_recreates_it_with_its_settings()
         Dim first As PMBusTransport = PMBusTransport.Transports(0)
