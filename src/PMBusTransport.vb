@@ -370,8 +370,7 @@ Public Class PMBusTransport
                         debug("readBlock: invalid block length from target: " & CStr(len))
                         Return Release(PMBusStatus.InvalidLength)
                     End If
-                    ' The upper bound is inclusive, so data must have room for len + 1 bytes.
-                    For i As Integer = 0 To len
+                    For i As Integer = 0 To len - 1
                         data(i) = rxBuffer(i + 3)
                     Next
                     mStats.numReadBlock += 1
@@ -461,7 +460,7 @@ Public Class PMBusTransport
         Return Release(PMBusStatus.DriverError)
     End Function
     Public Function writeByte(ByVal devAddr As Byte, ByVal regAddr As Byte, ByVal command_code As Byte) As PMBusStatus
-        Current_Request = New AddressRequest("writeByte", command_code)
+        Current_Request = New CommandRequest("writeByte", devAddr, regAddr)
         Lock()
         Dim addrStatus As PMBusStatus = validateAddress(devAddr)
         If addrStatus <> PMBusStatus.Success Then
@@ -710,11 +709,10 @@ Public Class PMBusTransport
         txBuffer(0) = UsbCommand.blockReadProcessCall
         txBuffer(1) = CByte(devAddr * 2)
         txBuffer(2) = regAddr
-        ' CByte raises OverflowException for a negative byteCount. The copy loop below includes
-        ' byteCount itself, so data must hold byteCount + 1 bytes.
+        ' CByte raises OverflowException for a negative byteCount.
         txBuffer(3) = CByte(byteCount)
         txBuffer(4) = CByte(devAddr * 2 + 1)
-        For i = 0 To byteCount
+        For i = 0 To byteCount - 1
             txBuffer(i + 5) = data(i)
         Next
         Dim status As PMBusStatus = sendAndReceive(txBuffer)
@@ -723,9 +721,10 @@ Public Class PMBusTransport
         End If
         If rxBuffer(0) = UsbCommand.blockReadProcessCallResponse Then
             If rxBuffer(1) = 0 Then
-                ' The bound comes from the device's count byte and is inclusive, so inData must
-                ' have room for rxBuffer(2) + 1 bytes, up to 256.
-                For i = 0 To rxBuffer(2)
+                ' The count comes from the device's count byte, so inData must have room for
+                ' rxBuffer(2) bytes, up to 255.
+                inByteCount = rxBuffer(2)
+                For i = 0 To inByteCount - 1
                     inData(i) = rxBuffer(i + 3)
                 Next
                 mStats.numBlockWriteBlockReadProcessCall += 1
@@ -769,12 +768,10 @@ Public Class PMBusTransport
         Current_Request = New Request("groupCommand")
         Lock()
         ' The buffer is sent exactly as the caller built it, so it must already start with the
-        ' groupCommand code. An oversize buffer returns through the plain Release, so no Warning
-        ' event is raised and no exception is thrown.
+        ' groupCommand code.
         If buf.Length > 64 Then
             debug("groupCommand: more than 64 bytes")
-            Release()
-            Return PMBusStatus.DriverError
+            Return Release(PMBusStatus.DriverError)
         End If
         Dim status As PMBusStatus = sendAndReceive(buf)
         If status <> PMBusStatus.Success Then
@@ -782,6 +779,7 @@ Public Class PMBusTransport
         End If
         If rxBuffer(0) = UsbCommand.groupCommandResponse Then
             If rxBuffer(1) = 0 Then
+                mStats.numGroupCommand += 1
                 Return Release(PMBusStatus.Success)
             End If
             Return Release(PMBusStatus.InvalidResponse)
@@ -1092,7 +1090,7 @@ Public Class PMBusTransport
             Return Release(PMBusStatus.InvalidLength)
         End If
         If numBytesToRead < 1 Or numBytesToRead > 62 Then
-            debug("i2cReadGeneric: invalid read length: " & CStr(numBytesToWrite))
+            debug("i2cReadGeneric: invalid read length: " & CStr(numBytesToRead))
             Return Release(PMBusStatus.InvalidLength)
         End If
         Dim txBuffer(64) As Byte
@@ -1218,6 +1216,7 @@ Public Class PMBusTransport
             End If
             mDebugFile.Close()
             mDebugCapture = False
+            debugCapture = True
         End If
     End Function
     Public Function getReset(ByRef level As LogicLevel) As PMBusStatus
@@ -1284,7 +1283,7 @@ Public Class PMBusTransport
         If rxBuffer(1) = 0 Then
             Return Release(PMBusStatus.Success)
         End If
-        debug("setReset: error received from target device")
+        debug("setPullUps: error received from target device")
         Return Release(PMBusStatus.GeneralFailure)
     End Function
     Public Shared Function codeToString(ByVal pmbus_status As PMBusStatus) As String
@@ -1299,8 +1298,7 @@ Public Class PMBusTransport
                 Return "BAD DATA LENGTH"
             Case PMBusStatus.AdapterDetached
                 Return "SAA DETACHED"
-            Case PMBusStatus.DriverError
-            Case PMBusStatus.GeneralFailure
+            Case PMBusStatus.DriverError, PMBusStatus.GeneralFailure
                 Return "USB/SAA ERROR"
             Case PMBusStatus.InvalidAddress
                 Return "BAD SMBUS ADDRESS"
@@ -1609,9 +1607,11 @@ Public Class PMBusTransport
         Dim result As Boolean = False
         ' 64 bytes of inBuf are sent whatever the buffer's size, and a False result becomes
         ' DriverError.
+        debug_buffer("out: ", inBuf)
         result = mUsbHid.ExchangeInputAndOutputReports(inBuf, 64, rxBuffer, 0)
 
         If result Then
+            debug_buffer("in: ", rxBuffer)
             Return PMBusStatus.Success
         End If
 
@@ -1619,6 +1619,7 @@ Public Class PMBusTransport
 
     End Function
     Private Sub debug(ByVal str As String)
+        If mDebugCapture Then mDebugFile.WriteLine(str)
     End Sub
     Private Sub debug_buffer(ByVal descr As String, ByVal buffer() As Byte)
         Dim str As New StringBuilder
@@ -1627,6 +1628,7 @@ Public Class PMBusTransport
         For Each b In buffer
             str.Append(b.ToString("X2") + "-")
         Next
+        debug(str.ToString)
     End Sub
 #End Region
 
@@ -1716,6 +1718,7 @@ Public Class PMBusTransport
 
 
     Protected Sub Trace_RxBuffer()
+        System.Diagnostics.Trace.WriteLine("rxBuffer: " & BitConverter.ToString(rxBuffer))
     End Sub
 
 #Region "supporting classes"

@@ -51,6 +51,21 @@ Public Class ErrorTests
         Dim messages As List(Of String) = Warnings(Sub() status = saa.readWord(&H41, &H8B, hi, lo))
         Assert.Equal(PMBusStatus.InvalidResponse, status)
         Assert.Equal({"Request: readWord(address=65d, command=0x8B) error: InvalidResponse"}, messages.ToArray)
+        messages = Warnings(Sub() status = saa.writeByte(&H41, &H10, &H80))
+        Assert.Equal({"Request: writeByte(address=65d, command=0x10) error: InvalidResponse"}, messages.ToArray)
+    End Sub
+
+    <Fact> Public Sub An_oversize_group_command_fails_like_every_other_request()
+        Dim status As PMBusStatus
+        Dim messages As List(Of String) = Warnings(Sub() status = saa.groupCommand(New Byte(64) {}))
+        Assert.Equal(PMBusStatus.DriverError, status)
+        Assert.Equal({"Request: groupCommand error: DriverError"}, messages.ToArray)
+        PMBusTransport.Exceptions_On_Error = True
+        Try
+            Assert.Equal(PMBusStatus.DriverError, Assert.Throws(Of PMBusTransport.RequestException)(Sub() saa.groupCommand(New Byte(64) {})).Status)
+        Finally
+            PMBusTransport.Exceptions_On_Error = False
+        End Try
     End Sub
 
     <Fact> Public Sub Exceptions_On_Error_throws_RequestException_and_releases_the_adapter()
@@ -74,6 +89,7 @@ Public Class ErrorTests
         Assert.Equal("ACK", PMBusTransport.codeToString(PMBusStatus.Success))
         Assert.Equal("NACK", PMBusTransport.codeToString(PMBusStatus.InvalidResponse))
         Assert.Equal("SAA DETACHED", PMBusTransport.codeToString(PMBusStatus.AdapterDetached))
+        Assert.Equal("USB/SAA ERROR", PMBusTransport.codeToString(PMBusStatus.DriverError))
         Assert.Equal("UNSUPPORTEDFEATURE", PMBusTransport.codeToString(PMBusStatus.UnsupportedFeature))
     End Sub
 

@@ -28,11 +28,11 @@ Public Class SMBusTests
             data(i) = CByte(i + 1)
         Next
         Dim len As Integer
-        Dim block(32) As Byte
-        Assert.Equal(PMBusStatus.Success, saa.writeBlock(&H40, &H13, 5, data))
+        Dim block(31) As Byte
+        Assert.Equal(PMBusStatus.Success, saa.writeBlock(&H40, &H13, 32, data))
         Assert.Equal(PMBusStatus.Success, saa.readBlock(&H40, &H13, len, block))
-        Assert.Equal(5, len)
-        Assert.Equal({1, 2, 3, 4, 5}, block.Take(5).Select(Function(x) CInt(x)))
+        Assert.Equal(32, len)
+        Assert.Equal(data.Take(32), block)
 
         REM The 96-byte read takes command 2, where the segmented writes go here.
         Dim block96(95) As Byte
@@ -54,10 +54,11 @@ Public Class SMBusTests
         Assert.Equal(PMBusStatus.Success, saa.processCall(&H40, &H14, &HBE, &HEF, hi, lo))
         Assert.Equal({&HBE, &HEF}, {hi, lo})
 
-        Dim reply(31) As Byte
+        Dim reply(2) As Byte
         Dim count As Integer
-        Assert.Equal(PMBusStatus.Success, saa.blockWriteBlockReadProcessCall(&H40, &H15, 3, New Byte() {7, 8, 9, 0}, count, reply))
-        Assert.Equal({7, 8, 9}, reply.Take(3).Select(Function(x) CInt(x)))
+        Assert.Equal(PMBusStatus.Success, saa.blockWriteBlockReadProcessCall(&H40, &H15, 3, New Byte() {7, 8, 9}, count, reply))
+        Assert.Equal(3, count)
+        Assert.Equal(New Byte() {7, 8, 9}, reply)
     End Sub
 
     <Fact> Public Sub Group_command_sends_the_callers_buffer()
@@ -65,7 +66,11 @@ Public Class SMBusTests
         Dim buf(63) As Byte
         Dim segments() As Byte = {PMBusTransport.UsbCommand.groupCommand, &H80, 2, &H16, &H11, &H22, &H80, 1, &H17, &H33}
         segments.CopyTo(buf, 0)
+        Dim stats As PMBusTransport.StatsBlock
+        saa.clearStatistics()
         Assert.Equal(PMBusStatus.Success, saa.groupCommand(buf))
+        saa.getStatistics(stats)
+        Assert.Equal(1, stats.numGroupCommand)
         Assert.Equal(PMBusStatus.Success, saa.readWord(&H40, &H16, hi, lo))
         Assert.Equal({&H22, &H11}, {hi, lo})
         Assert.Equal(PMBusStatus.Success, saa.readByte(&H40, &H17, b))
