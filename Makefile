@@ -3,6 +3,7 @@
 PACKAGES := $(shell dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 
 test:
+	dotnet build example
 	dotnet build tests
 	xvfb-run -a mono $(PACKAGES)xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/CALTERIXPMBus.Tests.dll -noappdomain
 
