@@ -971,8 +971,8 @@ Public Class PMBusTransport
         If addrStatus <> PMBusStatus.Success Then
             Return Release(addrStatus)
         End If
-        ' The header takes bytes 0 to 3, so data starts at byte 4.
-        If dataLen < 1 Or dataLen > 61 Then
+        ' The header takes bytes 0 to 3, so data starts at byte 4 and 60 bytes fill the 64 sent.
+        If dataLen < 1 Or dataLen > 60 Then
             debug("i2cWrite: invalid length: " & CStr(dataLen))
             Return Release(PMBusStatus.InvalidLength)
         End If

@@ -35,7 +35,7 @@ Public Class ErrorTests
         Assert.Equal(PMBusStatus.InvalidLength, saa.writeBlock(&H40, 1, 33, data))
         Assert.Equal(PMBusStatus.InvalidLength, saa.writeBlock(&H40, 1, 96, data))
         Assert.Equal(PMBusStatus.InvalidLength, saa.blockWriteBlockReadProcessCall(&H40, 1, 32, data, len, data))
-        Assert.Equal(PMBusStatus.InvalidLength, saa.i2cWrite(&H40, 1, 62, data))
+        Assert.Equal(PMBusStatus.InvalidLength, saa.i2cWrite(&H40, 1, 61, data))
         Assert.Equal(PMBusStatus.InvalidLength, saa.i2cRead(&H40, 1, 0, data))
         Assert.Equal(PMBusStatus.InvalidLength, saa.i2cWriteGeneric(1, data))
         Assert.Equal(PMBusStatus.InvalidLength, saa.i2cReadGeneric(61, data, &H81, 1, data))
