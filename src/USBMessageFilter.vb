@@ -101,10 +101,11 @@ Public Class USBMessageFilter
         DEVICE_NOTIFY_WINDOW_HANDLE)
 
         Marshal.PtrToStructure(devBroadcastDeviceInterfaceBuffer, devBroadcastDeviceInterface)
+        Marshal.FreeHGlobal(devBroadcastDeviceInterfaceBuffer)
 
         ' A zero handle means registration failed and no attach or detach messages will arrive.
         ' Only a warning is raised; construction still completes.
-        If Notification_Handle.ToInt32 = IntPtr.Zero.ToInt32 Then PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "error registering for USB attach/detach events")
+        If Notification_Handle = IntPtr.Zero Then PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "error registering for USB attach/detach events")
     End Sub
 
     Private Sub Unregister()
@@ -112,8 +113,8 @@ Public Class USBMessageFilter
     End Sub
 
     ''' <summary>
-    ''' Exceptions from transport handlers are swallowed so that one bad transport cannot stop
-    ''' message dispatch.
+    ''' Exceptions from transport handlers are swallowed for each transport in turn, so that one
+    ''' bad transport cannot stop message dispatch or the handling of the others.
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Try
@@ -126,15 +127,18 @@ Public Class USBMessageFilter
                         REM Check this new device against each adapter that we are tracking
 
                         For Each t As PMBusTransport In PMBusTransport.Transports
-                            ' An arrival or removal message can be for any USB device, so only
-                            ' transports whose stored path matches are acted on.
-                            If (UsbHid.MyDeviceManagement.DeviceNameMatch(m, t.usbPathname)) Then
-                                PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "SAA #" & t.Number.ToString & " re-attached; " & t.usbPathname)
-                                ' Recreate runs before OnReattached, so handlers are notified only
-                                ' after Recreate returns.
-                                t.Recreate()
-                                t.OnReattached()
-                            End If
+                            Try
+                                ' An arrival or removal message can be for any USB device, so only
+                                ' transports whose stored path matches are acted on.
+                                If (UsbHid.MyDeviceManagement.DeviceNameMatch(m, t.usbPathname)) Then
+                                    PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "SAA #" & t.Number.ToString & " re-attached; " & t.usbPathname)
+                                    ' Recreate runs before OnReattached, so handlers are notified only
+                                    ' after Recreate returns.
+                                    t.Recreate()
+                                    t.OnReattached()
+                                End If
+                            Catch ex As Exception
+                            End Try
                         Next
                     Case DBT_DEVICEREMOVECOMPLETE
                         PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "a USB device has been removed")
@@ -142,13 +146,16 @@ Public Class USBMessageFilter
                         REM Check this device against each adapter that we are tracking
 
                         For Each t As PMBusTransport In PMBusTransport.Transports
-                            If (UsbHid.MyDeviceManagement.DeviceNameMatch(m, t.usbPathname)) Then
-                                PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "SAA #" & t.Number.ToString & " detached; " & t.usbPathname)
-                                ' The detached flag is set before OnDetached, so during these
-                                ' handlers isAttached is False and requests answer AdapterDetached.
-                                t.mUsbHid.MyDeviceHasBeenDetached = True
-                                t.OnDetached()
-                            End If
+                            Try
+                                If (UsbHid.MyDeviceManagement.DeviceNameMatch(m, t.usbPathname)) Then
+                                    PMBusTransport.OnWarning(PMBusTransport.WarningType.USB, "SAA #" & t.Number.ToString & " detached; " & t.usbPathname)
+                                    ' The detached flag is set before OnDetached, so during these
+                                    ' handlers isAttached is False and requests answer AdapterDetached.
+                                    t.mUsbHid.MyDeviceHasBeenDetached = True
+                                    t.OnDetached()
+                                End If
+                            Catch ex As Exception
+                            End Try
                         Next
                 End Select
             End If
