@@ -1770,6 +1770,7 @@ Public Class PMBusTransport
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
+            debugCapture(False, Nothing)
             mUSBMessageFilter.Dispose()
         End If
         Me.disposedValue = True

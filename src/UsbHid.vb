@@ -197,8 +197,10 @@ Public Class UsbHid
 
                         If NextHID.ReadHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE Then
                             ' If the read handle cannot be opened, for example because another
-                            ' process holds the device, the device is not added to the result.
+                            ' process holds the device, the device is not added to the result
+                            ' and its attribute handle is closed.
                             NextHID.ExclusiveAccess = True
+                            FileIOApiDeclarations.CloseHandle(NextHID.HIDHandle)
                         Else
                             REM open a write handle to the device
                             REM to enable writing to the device
