@@ -5,8 +5,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Friend Module HidApiDeclarations
 
-    Public Const HIDP_STATUS_SUCCESS As Integer = &H110000
-
     <StructLayout(LayoutKind.Sequential)> _
     Public Structure HIDD_ATTRIBUTES
         Public Size As Integer
