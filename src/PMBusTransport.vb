@@ -1667,8 +1667,7 @@ Public Class PMBusTransport
             Dim message As String = Me.Current_Request.ToString & " error: " & status.ToString
             OnWarning(WarningType.Request, message)
             If Exceptions_On_Error Then
-                Dim ex As New RequestException(status, Me.Current_Request.Name, message)
-                Throw ex
+                Throw New RequestException(status, Me.Current_Request.Name, message)
             End If
         End If
         Return status

@@ -67,8 +67,6 @@ Public Class UsbHid
         REM Will hold the device path names.
         Dim Device_path_names(MAX_DEVICES) As String
 
-        Dim hidGuidString As String
-
         Dim found_at_least_one As Boolean
         Dim HidsFound As New ArrayList
 
@@ -104,8 +102,6 @@ Public Class UsbHid
             REM Save the GUID so you can pass it to Windows later to receive device notifications.
 
             hidGuid = MyHidGuid
-
-            hidGuidString = MyHidGuid.ToString
 
             REM Fill an array with the device path names of all attached HIDs.
 
@@ -340,7 +336,7 @@ Public Class UsbHid
 
                     new_out_report_buffer(0) = CByte(0)
                     For i = 1 To length
-                        new_out_report_buffer(i) = CByte(buf(i - 1))
+                        new_out_report_buffer(i) = buf(i - 1)
                     Next
 
                     Dim My_Out_Report As New Hid.OutputReport
