@@ -46,7 +46,7 @@ Friend Class DeviceManagement
     Public Function FindDeviceFromGuid(ByVal myGuid As System.Guid, ByRef devicePathName() As String) As Boolean
         Dim DeviceFound As Boolean = False
         Dim DeviceInfoSet As IntPtr = SetupDiGetClassDevs(myGuid, Nothing, IntPtr.Zero, DIGCF_PRESENT Or DIGCF_DEVICEINTERFACE)
-        If DeviceInfoSet = New IntPtr(-1) Then Return False
+        If DeviceInfoSet = New IntPtr(FileIOApiDeclarations.INVALID_HANDLE_VALUE) Then Return False
         Try
             Dim MemberIndex As Integer = 0
             Do While MemberIndex <= UBound(devicePathName)
