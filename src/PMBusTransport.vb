@@ -1622,6 +1622,7 @@ Public Class PMBusTransport
         If mDebugCapture Then mDebugFile.WriteLine(str)
     End Sub
     Private Sub debug_buffer(ByVal descr As String, ByVal buffer() As Byte)
+        If Not mDebugCapture Then Return
         Dim str As New StringBuilder
         str.Append(descr)
         Dim b As Byte
